@@ -50,7 +50,7 @@ ByVal Exist As Boolean)
         Else
             If MessageBox.Show("Es ist kein Update verfügbar. Scriptafix starten?", "Scriptafix Updater", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
                 If My.Computer.FileSystem.FileExists(Application.StartupPath & "\Scriptafix.exe") Then
-                    Process.Start(Application.StartupPath & "\Scriptafix")
+                    Process.Start(Application.StartupPath & "\Scriptafix.exe")
                 Else
                     MessageBox.Show("Scriptafix befindet sich nicht im Ordner der Application. Starten nicht möglich!", "Fehler", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End If
