@@ -60,7 +60,9 @@ Public Class UpdaterTests
         File.WriteAllText(InstallPath("Scriptafix.exe"), "old program")
         Run("1", "2")
         Answer("Scriptafix Updater", "Return")
-        WaitFor(Function() File.Exists(InstallPath("Icon.ico")) AndAlso File.ReadAllText(InstallPath("ComponentFactory.Krypton.Toolkit.DLL")) = "toolkit",
+        ' The DLL comes asynchronously and may arrive after Icon.ico, so wait until both files hold what is served.
+        WaitFor(Function() File.Exists(InstallPath("ComponentFactory.Krypton.Toolkit.DLL")) AndAlso File.Exists(InstallPath("Icon.ico")) AndAlso
+                    File.ReadAllText(InstallPath("ComponentFactory.Krypton.Toolkit.DLL")) = "toolkit" AndAlso File.ReadAllText(InstallPath("Icon.ico")) = "icon",
                 "the companion files did not arrive")
         Assert.Equal("icon", File.ReadAllText(InstallPath("Icon.ico")))
         Assert.Equal("new program", File.ReadAllText(InstallPath("Scriptafix.exe")))
