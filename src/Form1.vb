@@ -22,7 +22,17 @@ ByVal Exist As Boolean)
         client.DownloadFileAsync(uriObj, LocalFile)
     End Sub
     Private Sub client_DownloadFileCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs) Handles client.DownloadFileCompleted
-        If FTPDownloadinprogress = False Then
+        If e.Error IsNot Nothing Then
+            ' Fehlgeschlagener Download: VersionOLD.txt bleibt, damit das Update erneut angeboten wird; eine unvollständige DLL wird gelöscht, damit sie erneut geladen wird
+            If FTPDownloadinprogress = False Then
+                My.Computer.FileSystem.DeleteFile(Application.StartupPath & "\Version.txt")
+            Else
+                System.IO.File.Delete(Application.StartupPath & "\ComponentFactory.Krypton.Toolkit.DLL")
+            End If
+            MessageBox.Show("Download fehlgeschlagen: " & e.Error.Message, "Fehler", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        ElseIf FTPDownloadinprogress = False Then
+            My.Computer.FileSystem.DeleteFile(Application.StartupPath & "\VersionOLD.txt")
+            My.Computer.FileSystem.MoveFile(Application.StartupPath & "\Version.txt", Application.StartupPath & "\VersionOLD.txt")
             System.Threading.Thread.Sleep(1000)
             ProgressBar1.Value = 0
             If System.IO.File.Exists(Application.StartupPath & "\ComponentFactory.Krypton.Toolkit.DLL") = False Then
@@ -37,12 +47,10 @@ ByVal Exist As Boolean)
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Me.ShowIcon = False
-        My.Computer.Network.DownloadFile("http://updateserver.example/Version.txt", Application.StartupPath & "\Version.txt", "updateuser", "YOUR_PASSWORD")
+        My.Computer.Network.DownloadFile("http://updateserver.example/Version.txt", Application.StartupPath & "\Version.txt", "updateuser", "YOUR_PASSWORD", False, 100000, True)
         If My.Computer.FileSystem.ReadAllText(Application.StartupPath & "\Version.txt") <> My.Computer.FileSystem.ReadAllText(Application.StartupPath & "\VersionOLD.txt") Then
             If MessageBox.Show("Es ist ein Update verfügbar! Herunterladen und alte Datei ersetzen?", "Scriptafix Updater", MessageBoxButtons.YesNo, MessageBoxIcon.Information) = DialogResult.Yes Then
                 DownloadFTPFile("updateuser", "YOUR_PASSWORD", "http://updateserver.example/Scriptafix.exe", Application.StartupPath & "\Scriptafix.exe", True)
-                My.Computer.FileSystem.DeleteFile(Application.StartupPath & "\VersionOLD.txt")
-                My.Computer.FileSystem.MoveFile(Application.StartupPath & "\Version.txt", Application.StartupPath & "\VersionOLD.txt")
             Else
                 My.Computer.FileSystem.DeleteFile(Application.StartupPath & "\Version.txt")
                 Application.Exit()

@@ -52,12 +52,30 @@ Public Class UpdaterTests
         File.Copy(Path.Combine(AppContext.BaseDirectory, "Scriptafix.exe"), InstallPath("Scriptafix.exe"))
     End Sub
 
+    ' Answers Yes to the update, waits for the box that tells of the failed download and ends the updater.
+    Private Sub RunFailingUpdate()
+        Run("1", "2")
+        Answer("Scriptafix Updater", "Return")
+        Answer("Fehler", "Return")
+        updater.Kill()
+        updater.WaitForExit()
+    End Sub
+
     <Fact>
     Public Sub UpdateYesDownloadsProgramVersionAndCompanionFiles()
-        File.WriteAllText(Path.Combine(served, "Scriptafix.exe"), "new program")
-        File.WriteAllText(Path.Combine(served, "ComponentFactory.Krypton.Toolkit.DLL"), "toolkit")
         File.WriteAllText(Path.Combine(served, "Icon.ico"), "icon")
         File.WriteAllText(InstallPath("Scriptafix.exe"), "old program")
+        ' Without the new program the installed version stays, so the next start offers the update again.
+        File.Delete(Path.Combine(served, "Scriptafix.exe"))
+        File.Delete(Path.Combine(served, "ComponentFactory.Krypton.Toolkit.DLL"))
+        RunFailingUpdate()
+        Assert.Equal("1", File.ReadAllText(InstallPath("VersionOLD.txt")))
+        ' A failed DLL download leaves no broken DLL behind, so a later update fetches it.
+        File.WriteAllText(Path.Combine(served, "Scriptafix.exe"), "new program")
+        RunFailingUpdate()
+        Assert.False(File.Exists(InstallPath("ComponentFactory.Krypton.Toolkit.DLL")))
+
+        File.WriteAllText(Path.Combine(served, "ComponentFactory.Krypton.Toolkit.DLL"), "toolkit")
         Run("1", "2")
         Answer("Scriptafix Updater", "Return")
         ' The DLL comes asynchronously and may arrive after Icon.ico, so wait until both files hold what is served.
@@ -100,6 +118,8 @@ Public Class UpdaterTests
     <Fact>
     Public Sub UpToDateNoStartsNothingAndExits()
         InstallProgramStandIn()
+        ' A Version.txt left by an interrupted run is replaced.
+        File.WriteAllText(InstallPath("Version.txt"), "1")
         Run("2", "2")
         Answer("Scriptafix Updater", "Tab Return")
         AssertExited()
